@@ -5,7 +5,7 @@ Imports System.Windows
 
 Public Class Application
 
-    Public Shared hely As String = "http://frissites.example/alkalmazas/program"
+    Public Shared hely As String = "https://frissites.example/alkalmazas/program"
     Public Shared programfájl As String = Process.GetCurrentProcess.MainModule.FileName
     Public Shared mappa As String = System.IO.Path.GetDirectoryName(programfájl)
     Public Shared program As String = System.IO.Path.GetFileNameWithoutExtension(programfájl)
@@ -43,10 +43,10 @@ Public Class Application
             Try
 
                 Dim hefájl As String = System.IO.Path.Combine(Application.mappa, "hely.txt")
-                If IO.File.Exists(hefájl) Then Application.hely = Path.Combine(IO.File.ReadAllText(hefájl), "program")
+                If IO.File.Exists(hefájl) Then Application.hely = Path.Combine(IO.File.ReadAllText(hefájl).Trim, "program")
 
                 Dim programdok As XDocument = XDocument.Load(Path.Combine(Application.hely, "impera.xml"))
-                Dim listázandó As New Specialized.StringCollection
+                Dim listázandó As New Dictionary(Of String, String)
 
                 Dim architektúra As String = If(Environment.Is64BitProcess, ".x64", ".x86")
                 Dim más_architektúra As String = If(Environment.Is64BitProcess, ".x86", ".x64")
@@ -61,7 +61,7 @@ Public Class Application
 
                         If Not IO.File.Exists(fájlnév) OrElse fájl.@MD5 Is Nothing OrElse FájlMD5(fájlnév) <> fájl.@MD5 Then
 
-                            listázandó.Add(fájl.@név)
+                            listázandó(fájl.@név) = fájl.@MD5
 
                         End If
                     End If
@@ -76,7 +76,8 @@ Public Class Application
                     frissítésablak.Close()
 
                     For Each törölt In programdok.Root.Elements("törölt")
-                        If MappábanVan(törölt.@név) AndAlso File.Exists(törölt.@név) Then File.Delete(törölt.@név)
+                        Dim töröltfájl As String = Path.Combine(mappa, törölt.@név)
+                        If MappábanVan(töröltfájl) AndAlso File.Exists(töröltfájl) Then File.Delete(töröltfájl)
 
                     Next
                 End If

@@ -20,7 +20,7 @@ Public NotInheritable Class Frissítésablak
         End Try
     End Function
 
-    Public Function Frissít(lista As StringCollection, architektúra As String) As Byte
+    Public Function Frissít(lista As Dictionary(Of String, String), architektúra As String) As Byte
         Dim webkliens As New WebClient
         Dim kiírás As New Thread(AddressOf Me.Várakozás)
         Dim darab As Byte = 0
@@ -32,7 +32,8 @@ Public NotInheritable Class Frissítésablak
 
         kiírás.Start()
 
-        For Each fájl As String In lista
+        For Each fájl As String In lista.Keys
+            Dim várt As String = lista(fájl)
             forrásfájl = Path.Combine(Application.hely, fájl)
             If fájl.EndsWith(architektúra) Then fájl = fájl.Remove(fájl.Length - architektúra.Length)
             célfájl = Path.Combine(Application.mappa, fájl)
@@ -42,13 +43,18 @@ Public NotInheritable Class Frissítésablak
             Me.címke.Text = fájl
             DoEvents()
             Try
-                webkliens.DownloadFile(forrásfájl, célfájl)
+                Dim adat As Byte() = webkliens.DownloadData(forrásfájl)
+                Using kód As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create
+                    If várt IsNot Nothing AndAlso BitConverter.ToString(kód.ComputeHash(adat)).Replace("-", "").ToLowerInvariant <> várt Then Continue For
+                End Using
+                File.WriteAllBytes(célfájl, adat)
                 darab += CByte(1)
             Catch ex As Exception
 
             End Try
         Next
 
+        webkliens.Dispose()
         kiírás.Join()
         Return darab
     End Function
