@@ -1,4 +1,3 @@
-Imports System.Collections.Specialized
 Imports System.IO
 Imports System.Net
 Imports System.Threading
@@ -48,7 +47,7 @@ Public NotInheritable Class Frissítésablak
                     If várt IsNot Nothing AndAlso BitConverter.ToString(kód.ComputeHash(adat)).Replace("-", "").ToLowerInvariant <> várt Then Continue For
                 End Using
                 File.WriteAllBytes(célfájl, adat)
-                darab += CByte(1)
+                darab += 1
             Catch ex As Exception
 
             End Try
