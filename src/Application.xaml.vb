@@ -42,8 +42,8 @@ Public Class Application
             Dim siker As Boolean = True
             Try
 
-                Dim hefájl As String = System.IO.Path.Combine(Application.mappa, "hely.txt")
-                If IO.File.Exists(hefájl) Then Application.hely = Path.Combine(IO.File.ReadAllText(hefájl).Trim, "program")
+                Dim helyfájl As String = System.IO.Path.Combine(Application.mappa, "hely.txt")
+                If IO.File.Exists(helyfájl) Then Application.hely = Path.Combine(IO.File.ReadAllText(helyfájl).Trim, "program")
 
                 Dim programdok As XDocument = XDocument.Load(Path.Combine(Application.hely, "impera.xml"))
                 Dim listázandó As New Dictionary(Of String, String)
